@@ -154,7 +154,7 @@ Module invModule
     Public Structure ivbot1
         <VBFixedString(2560)> Dim line0() As InvLine
     End Structure
-    Public IvBot10 As ivbot1
+    Public IvBot10 As New ivbot1 With {.line0 = New InvLine(19) {}}
     ''' <summary>
     ''' Page 1 holds 20 lines x 128 = 2560 characters per record.
     ''' </summary>
@@ -163,7 +163,7 @@ Module invModule
     Public Structure ivbot2
         <VBFixedString(7680)> Dim line0() As InvLine
     End Structure
-    Public IvBot20 As ivbot2
+    Public IvBot20 As New ivbot2 With {.line0 = New InvLine(59) {}}
     Public Structure strivbot2
         <VBFixedString(7680)> Dim str20 As String
     End Structure

@@ -328,10 +328,12 @@ On_error_1:
             ' retries the failing statement.
             System.Threading.Thread.Sleep(1000)
             error0 = error0 + 1
-            ' On the sixth attempt the user is asked. Retry (4) resumes, and Cancel falls through
-            ' to the failure message.
+            ' On the sixth attempt the user is asked. Retry (4) starts the count again and resumes,
+            ' so the user is asked again after six more attempts. Cancel falls through to the
+            ' failure message.
             If error0 = 6 Then
                 If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                    error0 = 0
                     Resume
                 End If
             Else
@@ -393,6 +395,7 @@ on_error_1:
             error0 = error0 + 1
             If error0 = 6 Then
                 If MsgBox(NetPath & openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                    error0 = 0
                     Resume
                 End If
             Else
@@ -506,6 +509,7 @@ on_error_1:
             error0 = error0 + 1
             If error0 = 6 Then
                 If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                    error0 = 0
                     Resume
                 End If
             Else
@@ -617,6 +621,7 @@ on_error_1:
             error0 = error0 + 1
             If error0 = 6 Then
                 If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                    error0 = 0
                     Resume
                 End If
             Else

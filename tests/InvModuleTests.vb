@@ -15,20 +15,31 @@ Public Class InvModuleTests
         IO.Directory.Delete(folder, True)
     End Sub
 
-    ' Runs act and closes each box it shows with Cancel; gives the titles of the boxes shown.
-    Private Shared Function Boxes(act As Action) As List(Of String)
+    ' Runs act and closes the boxes it shows with the answers in turn, then with Cancel; gives the
+    ' titles of the boxes shown.
+    Private Shared Function Boxes(act As Action, ParamArray answers() As DialogResult) As List(Of String)
         Dim titles As New List(Of String)
         Using closer As New Timer With {.Interval = 200}
             AddHandler closer.Tick, Sub()
                                         For Each box As Form In Application.OpenForms.Cast(Of Form).ToArray()
                                             titles.Add(box.Text)
-                                            box.DialogResult = DialogResult.Cancel
+                                            box.DialogResult = If(titles.Count <= answers.Length, answers(titles.Count - 1), DialogResult.Cancel)
                                         Next
                                     End Sub
             closer.Start()
             act()
         End Using
         Return titles
+    End Function
+
+    ' Runs act while name is locked, as Boxes does. The lock is let go after 30 s, so a retry that
+    ' never asks again ends too.
+    Private Shared Function Locked(name As String, act As Action, ParamArray answers() As DialogResult) As List(Of String)
+        Dim lock As IO.FileStream = IO.File.Open(NetPath & name, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.None)
+        Using release As New Threading.Timer(Sub() lock.Dispose(), Nothing, 30000, -1)
+            Locked = Boxes(act, answers)
+        End Using
+        lock.Dispose()
     End Function
 
     Private Shared Sub NewInvoice(name As String, lines As Integer)
@@ -206,13 +217,11 @@ Public Class InvModuleTests
         Dim endi As Integer = 5
         Dim titles As List(Of String)
         Dim clock As Stopwatch = Stopwatch.StartNew()
-        Using IO.File.Open(NetPath & "Iinvtop.iv4", IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.None)
-            titles = Boxes(Sub() loadone("Iinvtop.iv4", endi, 1, 20, IvTopLn))
-        End Using
-        Assert.True(clock.Elapsed.TotalSeconds >= 5)
+        titles = Locked("Iinvtop.iv4", Sub() loadone("Iinvtop.iv4", endi, 1, 20, IvTopLn), DialogResult.Retry)
+        Assert.True(clock.Elapsed.TotalSeconds >= 11)
         Assert.Equal(0, endi)
-        Assert.Equal(2, titles.Count)
-        Assert.Equal("File Locked", titles(0))
+        Assert.Equal({"File Locked", "File Locked"}, titles.Take(2))
+        Assert.Equal(3, titles.Count)
     End Sub
 
     <Fact>

@@ -429,13 +429,14 @@ on_error_1:
                 loop0 = loop0 + 1
             Loop Until loop0 > 59
             ' An existing page-2 record is overwritten in place. Otherwise a new one is appended
-            ' and its number is stored in the header.
+            ' and its number is stored in the header, or 0 when the append fails.
             If Val(IvTopRec0.Page2recnum0) > 0 Then
                 openname = Prefix & "invbot2.iv4"
                 recnum = 0
                 Call saveone(openname, recnum, Val(IvTopRec0.Page2recnum0), 22, Ivbot2Ln)
             Else
                 openname = Prefix & "invbot2.iv4"
+                J = 0
                 Call saveone(openname, 0, J, 23, Ivbot2Ln)
                 IvTopRec0.Page2recnum0 = J.ToString
             End If

@@ -193,6 +193,15 @@ Public Class InvModuleTests
         loadone("Iinvbot2.iv4", 0, Val(IvTopRec0.Page2recnum0), 22, Ivbot2Ln)
         Assert.Equal("25", Trim(IvBot20.line0(4).Qty0))
         Assert.Equal("Jones 25 again", Trim(IvBot20.line0(4).partname0))
+
+        ' While page 2 is locked, Retry asks again after six more tries; Cancel then links no page 2.
+        NewInvoice("Brown", 25)
+        FindEmptyInvoice("Iinvtop.iv4", 0, rc, IvTopLn)
+        Dim titles As List(Of String) = Locked("Iinvbot2.iv4", Sub() saveInvoice("I", rc), DialogResult.Retry)
+        Assert.Equal({"File Locked", "File Locked"}, titles.Take(2))
+        Assert.Equal(3, titles.Count)
+        loadone("Iinvtop.iv4", 0, rc, 20, IvTopLn)
+        Assert.Equal({"Brown", "0"}, {Trim(IvTopRec0.name0), Trim(IvTopRec0.Page2recnum0)})
     End Sub
 
     <Fact>

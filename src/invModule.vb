@@ -556,11 +556,12 @@ on_error_1:
         ' access while the list loads.
         Dim custfile0 As IO.FileStream = New IO.FileStream((NetPath & openname), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite, ln)
         endi = Val(custfile0.Length) / ln
-        Dim linein0 As New IO.StreamReader(custfile0)
+        Dim linein0 As New IO.StreamReader(custfile0, System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
         ReDim custaray0(endi + 500)
         Dim buffer3(ln) As Char
-        ' The Mid offsets are 1-based character positions in the 464-character record. The offsets
-        ' match the record only while each stored character reads back as one char.
+        ' The Mid offsets are 1-based character positions in the 464-character record. The reader
+        ' decodes with the ANSI code page that FilePut writes in, so each stored byte reads back as
+        ' one char.
         For index = 1 To endi
             linein0.ReadBlock(buffer3, 0, ln)
             ' The customer number comes from the record position, not from the stored field.

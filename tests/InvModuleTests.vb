@@ -91,7 +91,7 @@ Public Class InvModuleTests
         custrec0 = written
         saveone("ANamedata.bw1", 0, 2, 10, custln)
         ClearcustRecord()
-        custrec0.name0 = "Jones"
+        custrec0.name0 = "Jöns"
         saveone("ANamedata.bw1", 0, 3, 10, custln)
 
         Dim endi As Integer
@@ -102,7 +102,7 @@ Public Class InvModuleTests
         Next
         Assert.Equal("00002", custaray0(2).custnum0)
         Assert.Equal("00003", custaray0(3).custnum0)
-        Assert.Equal("Jones", Trim(custaray0(3).name0))
+        Assert.Equal("Jöns", Trim(custaray0(3).name0))
         Assert.Equal("*** Cash Customer ***", Trim(custaray0(1).name0))
         Assert.Equal("00001*** Cash Customer ***", IO.File.ReadAllText(NetPath & "ANamedata.bw1").Substring(0, 26))
     End Sub

@@ -328,11 +328,11 @@ On_error_1:
             ' retries the failing statement.
             System.Threading.Thread.Sleep(1000)
             error0 = error0 + 1
-            ' On the sixth attempt the user is asked. Retry (4) starts the count again and resumes,
+            ' On the sixth attempt the user is asked. Retry starts the count again and resumes,
             ' so the user is asked again after six more attempts. Cancel falls through to the
             ' failure message.
             If error0 = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File Locked") = MsgBoxResult.Retry Then
                     error0 = 0
                     Resume
                 End If
@@ -394,7 +394,7 @@ on_error_1:
             System.Threading.Thread.Sleep(1000)
             error0 = error0 + 1
             If error0 = 6 Then
-                If MsgBox(NetPath & openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                If MsgBox(NetPath & openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File Locked") = MsgBoxResult.Retry Then
                     error0 = 0
                     Resume
                 End If
@@ -481,7 +481,7 @@ on_error_1:
             ' Only deleted invoices that are not locked are reused.
             If UCase(Trim(invtop0.name0)) = "* DELETED *" And invtop0.locktag0 = "0" Then
                 rcnum = loop0
-                MsgBox("A Deleted Invoice was found in the last 20 Invoices!" & Chr(13) & "The new Invoice will be saved to " & Mid(openname, 1, 1) & rcnum.ToString, 64, "Save New Invoice")
+                MsgBox("A Deleted Invoice was found in the last 20 Invoices!" & Chr(13) & "The new Invoice will be saved to " & Mid(openname, 1, 1) & rcnum.ToString, MsgBoxStyle.Information, "Save New Invoice")
                 ' The slot is claimed by writing the locked header while this file is still held,
                 ' so another user cannot take the same slot.
                 IvTopRec0.recordnum0 = Format(rcnum, "00000") : IvTopRec0.locktag0 = "1"
@@ -509,7 +509,7 @@ on_error_1:
             System.Threading.Thread.Sleep(1000)
             error0 = error0 + 1
             If error0 = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File Locked") = MsgBoxResult.Retry Then
                     error0 = 0
                     Resume
                 End If
@@ -546,7 +546,7 @@ on_error_1:
             ClearcustRecord()
             custrec0.custnum0 = "1" : custrec0.name0 = "Cash Customer" : custrec0.rate0 = "R" : custrec0.term0 = "5" : custrec0.md0 = "D"
             custaray0(1) = custrec0
-            MsgBox("Starting a new customer file", 64 + 4096, "Invoicing")
+            MsgBox("Starting a new customer file", MsgBoxStyle.Information Or MsgBoxStyle.SystemModal, "Invoicing")
             endi = 1
             Exit Sub
         End If
@@ -622,7 +622,7 @@ on_error_1:
             System.Threading.Thread.Sleep(1000)
             error0 = error0 + 1
             If error0 = 6 Then
-                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), 1 + 4 + 4096, "File Locked") = 4 Then
+                If MsgBox(openname & " is " & Err.Description & " - " & Str(Err.Number), MsgBoxStyle.RetryCancel Or MsgBoxStyle.SystemModal, "File Locked") = MsgBoxResult.Retry Then
                     error0 = 0
                     Resume
                 End If

@@ -419,8 +419,7 @@ on_error_1:
             loop0 = loop0 + 1
         Loop Until loop0 > 19
         Dim openname As String = Prefix & "invbot.iv4"
-        Dim recnum As Integer = 0
-        Call saveone(openname, recnum, rcnum, 21, IvbotLn)
+        Call saveone(openname, 0, rcnum, 21, IvbotLn)
         ' Page 2 is written only when the invoice has more than 20 lines.
         If Val(IvTopRec0.PageLen0) > 20 Then
             loop0 = 0
@@ -432,8 +431,7 @@ on_error_1:
             ' and its number is stored in the header, or 0 when the append fails.
             If Val(IvTopRec0.Page2recnum0) > 0 Then
                 openname = Prefix & "invbot2.iv4"
-                recnum = 0
-                Call saveone(openname, recnum, Val(IvTopRec0.Page2recnum0), 22, Ivbot2Ln)
+                Call saveone(openname, 0, Val(IvTopRec0.Page2recnum0), 22, Ivbot2Ln)
             Else
                 openname = Prefix & "invbot2.iv4"
                 J = 0

@@ -553,7 +553,7 @@ on_error_1:
         ' The file is opened for reading with FileShare.ReadWrite, so other users keep their
         ' access while the list loads.
         Dim custfile0 As IO.FileStream = New IO.FileStream((NetPath & openname), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite, ln)
-        endi = Val(custfile0.Length) / ln
+        endi = custfile0.Length / ln
         Dim linein0 As New IO.StreamReader(custfile0, System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
         ReDim custaray0(endi + 500)
         Dim buffer3(ln) As Char

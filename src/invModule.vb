@@ -258,7 +258,6 @@ Module invModule
         Dim index As Integer
         ' If fewer than two characters remain after trimming, the text is returned unchanged.
         If Trim(textdata).Length < 2 Then
-            UCase(textdata & " ")
             Return (textdata)
         End If
         Mid(textdata, 1, 1) = UCase(Mid(textdata, 1, 1))
